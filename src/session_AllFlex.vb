@@ -8,7 +8,7 @@ Imports dalritix.IO.Serial.Devices.Interfaces
     Private mobjMessage As IMessage
     Private device As commport
 
-    Public Property Message() As IMessage
+    Public Property Message() As IMessage Implements ISession.Message
         Get
             Return mobjMessage
         End Get

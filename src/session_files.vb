@@ -46,6 +46,7 @@ Imports dalritix.IO.Serial.Devices.Interfaces
     Public Function clearSession(ByVal session_id As String) As Boolean Implements ISession.clearSession
         If System.IO.File.Exists(session_id) Then
             System.IO.File.Delete(session_id)
+            Return True
         End If
     End Function
 
@@ -213,6 +214,14 @@ Imports dalritix.IO.Serial.Devices.Interfaces
     ''' Day, month and year must use the same separator, and the time parts must share theirs.
     ''' </summary>
     Private m_rgx_date As New Regex("(?<D>\d{1,2}(?<S1>[\-\\\/])\d{1,2}\k<S1>\d\d(\d\d)?(\s+\d\d(?<S2>[\:\-])\d\d\k<S2>\d\d(\k<S2>?\d{2,3})?\s?(AM|am|PM|pm)?)?)", RegexOptions.ExplicitCapture Or RegexOptions.Compiled)
+
+    ''' <summary>
+    ''' Sets dt to the date that m_rgx_date finds in the line, when that date parses; else dt stays.
+    ''' </summary>
+    Private Sub findDate(ByVal line As String, ByRef dt As Date)
+        Dim m As Match = m_rgx_date.Match(line)
+        If m.Success AndAlso IsDate(m.Groups("D").Value) Then dt = CDate(m.Groups("D").Value)
+    End Sub
 
 #Region " import NLIS data file "
 
