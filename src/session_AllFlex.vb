@@ -26,7 +26,7 @@ Imports dalritix.IO.Serial.Devices.Interfaces
     ''' session_id is ignored, so the reader's whole memory is cleared.
     ''' </summary>
     Public Function clearSession(ByVal session_id As String) As Boolean Implements ISession.clearSession
-        sendCmd_ClearMem()
+        Return sendCmd_ClearMem()
     End Function
 
     Public Function listSessions(ByRef count As Integer) As struct_SessionObj() Implements ISession.listSessions

@@ -308,8 +308,6 @@ Partial Public Class session_AllFlex_Logger : Implements ISession
                 End If
             End With
 
-            Me.Message.StatusMessage(sSessionName & " -> read: " & (iDup + iNew).ToString() & ", new:" & iNew.ToString() & " added.")
-
 
             ' insert records into database DST
             For intI = 0 To mList.Count - 1
@@ -333,6 +331,7 @@ Partial Public Class session_AllFlex_Logger : Implements ISession
                     Me.Message.StatusMessage("new=" & iNew.ToString() & ", dup=" & iDup.ToString() & ", tot=" & (iDup + iNew).ToString() & " [" & sID & "," & mSessionDate.ToString() & "]")
                 End If
             Next
+            Me.Message.StatusMessage(sSessionName & " -> read: " & (iDup + iNew).ToString() & ", new:" & iNew.ToString() & " added.")
 
         Catch ex As Exception
             MsgBox("Error in getSessionRecords():" & vbCrLf & ex.Message, MsgBoxStyle.Critical)

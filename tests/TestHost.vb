@@ -48,6 +48,17 @@ Public Class TestHost
         t.Start()
     End Sub
 
+    ''' <summary>Starts the reader stand-in on a free loopback port, serving folder; Device reaches it.</summary>
+    Public Function StartReader(ByVal folder As String) As ReaderStandIn
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Device = New commport(New Rs232("127.0.0.1", port) With {.name = "reader", .cmd_readmem = ReaderStandIn.ReadMemory,
+                              .cmd_clearmem = ReaderStandIn.ClearMemory, .pattern = ReaderStandIn.RecordPattern, .writeRead_Delay = 50})
+        Return New ReaderStandIn(port, folder)
+    End Function
+
     Public Shared Function NewFolder(ByVal ParamArray files() As String) As String
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
         For i As Integer = 0 To files.Length - 1 Step 2
