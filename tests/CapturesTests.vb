@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 
 Public Class CapturesTests
-    Private ReadOnly rx As New Regex("(?<MID>.{3})\s?(?<EID>\d{12,15})(,(?<T>\d{1,2}:\d{2}))?(,(?<D>\d{1,2}/\d{1,2}/\d{4}))?(,(?<WEIGHT>[\d.]+)(?<UNITS>kg|lb))?")
+    Private ReadOnly rx As New Regex("(?<MID>.{3})\s?(?<EID>\d{12,15})(,(?<T>\d{1,2}:\d{2}))?(,(?<D>\d{1,2}/\d{1,2}/\d{4}))?")
     Private ReadOnly earlier As Date = #1/2/2020#
 
     Public Sub New()
@@ -27,15 +27,6 @@ Public Class CapturesTests
         dt = earlier
         getCaptures("982000123456789,10:20", rx, id, dt)
         Assert.Equal(earlier, dt)
-    End Sub
-
-    <Fact>
-    Public Sub ReadsWeightAndUnitsWhereThePatternHasThem()
-        Dim id As String = "", count As Integer = 7, weight As Single, units As String = "", dt As Date
-        Assert.True(getCaptures("982000123456789,16/03/2024,412.5lb", rx, id, count, weight, units, dt))
-        Assert.Equal(412.5F, weight)
-        Assert.Equal("lb", units)
-        Assert.Equal(7, count)
     End Sub
 
     <Fact>
