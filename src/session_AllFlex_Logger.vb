@@ -279,12 +279,7 @@ Partial Public Class session_AllFlex_Logger : Implements ISession
 
                             Next i
 
-                            ' mInt8 still holds the last byte read, which may belong to a final
-                            ' line with no terminator.
-                            If mInt8 <> 10 And mInt8 <> 13 And mInt8 <> 0 Then
-                                ' if we have a string 'end of line' is in READ (n) 
-                                sTXT &= Chr(mInt8)
-                            End If
+                            ' A final line with no terminator is already whole in sTXT.
                             sTXT = sTXT.Trim()
                             If sTXT.Length > 0 Then
                                 If sTXT.Length > 0 Then

@@ -72,4 +72,26 @@ Public Class LoggerTests
         Assert.Equal(0, plugin.getSessionRecords("D:\LOG9.TXT", ds))
         Assert.Contains("reader: can't find the data logger session D:\LOG9.TXT file.", host.Status)
     End Sub
+
+    <Fact>
+    Public Sub DownloadsALastRecordWithNoLineEndOnce()
+        ' Plays a logger whose file ends with no CR or LF after its last record.
+        Dim peer As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        peer.Start()
+        host.Device = New commport(New Rs232("127.0.0.1", CType(peer.LocalEndpoint, Net.IPEndPoint).Port) With {.name = "logger", .writeRead_Delay = 50})
+        Dim serving As New Threading.Thread(Sub()
+                                                Dim stream = peer.AcceptTcpClient().GetStream()
+                                                For Each reply As String In {"D:\LOG3.TXT" & vbCrLf, "982 000123456791"}
+                                                    Do Until stream.ReadByte() = 13
+                                                    Loop
+                                                    stream.Write(Text.Encoding.ASCII.GetBytes(reply), 0, reply.Length)
+                                                Next
+                                            End Sub) With {.IsBackground = True}
+        serving.Start()
+        Assert.Equal({"D:\LOG3.TXT"}, List("Use Main Memory"))
+        Dim ds As New dsSession
+        Assert.Equal(1, plugin.getSessionRecords("D:\LOG3.TXT", ds))
+        Assert.Equal("982 000123456791", ds.SessionRecord.Rows(0)("EID"))
+        peer.Stop()
+    End Sub
 End Class
