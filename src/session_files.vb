@@ -233,7 +233,8 @@ Imports dalritix.IO.Serial.Devices.Interfaces
         Dim flds() As String
         Dim dt As DateTime
         Dim cnt As Integer
-        Dim n As Integer 'number of rows (remembering to take out junk rows)
+        Dim n As Integer 'line counter
+        Dim recs As Integer 'number of rows (remembering to take out junk rows)
 
         Try
 
@@ -263,7 +264,7 @@ Imports dalritix.IO.Serial.Devices.Interfaces
                             extra1 = flds(5)
                             extra2 = flds(6)
 
-                            dst.SessionRecord.AddSessionRecordRow(fi.Name, eid, cnt, NULL.Weight, dt.Date, pic, prem, extra1, extra2, "")
+                            If Not IsNothing(dst.SessionRecord.AddSessionRecordRow(fi.Name, eid, cnt, NULL.Weight, dt.Date, pic, prem, extra1, extra2, "")) Then recs += 1
                             Message.StatusMessage("Import progress: " & (n / rowcounter).ToString("P"))
                         Catch ex As Exception
                             Continue Do
@@ -284,9 +285,8 @@ Imports dalritix.IO.Serial.Devices.Interfaces
             ' import.
             Message.StatusMessage("Finished. Imported " & dst.SessionRecord.Rows.Count.ToString & " NLIS recs.")
         End Try
-        ' n counts every line read, including headers and skipped rows, not just the rows
-        ' added.
-        Return n
+        ' Only added rows are counted. Headers, skipped rows and duplicates are excluded.
+        Return recs
     End Function
 
 #End Region
@@ -398,8 +398,8 @@ Imports dalritix.IO.Serial.Devices.Interfaces
         fi = Nothing
 
         Try
-            sr = New StreamReader(session_id, False)
             fi = New FileInfo(session_id)
+            sr = New StreamReader(session_id, False)
 
             Message.StatusMessage("Importing " & sFileDesc & fi.Name & "...")
 

@@ -53,6 +53,15 @@ Public Class FilesTests
     End Sub
 
     <Fact>
+    Public Sub ImportOfAFileGoneSinceListingShowsTheErrorAndAddsNothing()
+        List(True)
+        IO.File.Delete(Id("sdcard.txt"))
+        TestHost.AnswerDialog(Function(f) f.AcceptButton)
+        Assert.Equal(0, plugin.getSessionRecords(Id("sdcard.txt"), New dsSession))
+        Assert.Contains("Imported 0 Allflex SDCard file: sdcard.txt recs.", host.Status)
+    End Sub
+
+    <Fact>
     Public Sub DeletesAListedFile()
         List(True)
         Assert.True(plugin.clearSession(Id("movement.txt")))
