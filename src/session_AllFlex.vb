@@ -33,11 +33,9 @@ Imports dalritix.IO.Serial.Devices.Interfaces
         ' Only the first element is filled. The reader exposes one store, reported as session
         ' "0" with count 1.
         Dim s(1) As struct_SessionObj
-        Dim i As Integer
-        i = 0
-        s(i).name = "Memory"
-        s(i).id = "0"
-        s(i).num = 1
+        s(0).name = "Memory"
+        s(0).id = "0"
+        s(0).num = 1
         count = 1
         Me.device = Message.getSessionDevice
         Message.buttonDelete.Enabled = True
@@ -118,16 +116,14 @@ Imports dalritix.IO.Serial.Devices.Interfaces
     End Function
 
     Private Function ReadMem(ByRef dst As dsSession) As Integer
-        ' Static, so the last captured session_id carries over between downloads.
-        Static session_id As String = ""
-        Static session_name As String = ""
+        ' Static, so the last captured eid carries over between downloads.
+        Static eid As String = ""
         Dim data As Byte
         Dim raw As String = ""
         Dim rec As dsSession.SessionRecordDataTable
-        Dim count As Integer = 0
         Dim index As Integer = 0
-        Dim tsrdc As Integer
-        Dim alt As Single
+        Dim count As Integer
+        Dim weight As Single
         Dim dts As DateTime
         Dim units As String = "kg"
 
@@ -152,14 +148,14 @@ Imports dalritix.IO.Serial.Devices.Interfaces
                                 ' pattern and is too short to display.
                                 raw = raw.Trim
                                 If rx.IsMatch(raw) Then
-                                    If getCaptures(raw, rx, session_id, tsrdc, alt, units, dts) Then
+                                    If getCaptures(raw, rx, eid, count, weight, units, dts) Then
                                         ' Finish after a good record stops sendCmd_ReadMem
                                         ' accepting another read.
                                         .driver.state = IDevice.eState.finish
                                         ' index counts only rows actually added and is the
                                         ' 1-based record number. Rows get the current time,
                                         ' not the captured dts.
-                                        If Not IsNothing(rec.AddSessionRecordRow("Memory 1", session_id, index + 1, alt, Now, "", "", "", "", "")) Then index += 1
+                                        If Not IsNothing(rec.AddSessionRecordRow("Memory 1", eid, index + 1, weight, Now, "", "", "", "", "")) Then index += 1
                                         raw = "* " & raw
                                     End If
                                 End If
