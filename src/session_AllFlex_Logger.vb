@@ -45,7 +45,7 @@ Partial Public Class session_AllFlex_Logger : Implements ISession
 
     Public Function listSessions(ByRef count As Integer) As struct_SessionObj() Implements ISession.listSessions
         Dim lstSessions() As struct_SessionObj, int8 As Byte
-        Dim int32Bytes As Integer = 0, sTemp As String, int32Read As Integer = 0
+        Dim sTemp As String
 
         ' With no matching files the result still holds one empty element; count stays 0, so
         ' callers must go by count.
@@ -72,7 +72,7 @@ Partial Public Class session_AllFlex_Logger : Implements ISession
                         ' DRIVE "D", and only files on the chosen store are listed.
                         Dim objRegExp As New System.Text.RegularExpressions.Regex("(?<FILE>(?<DRIVE>.):\S+\.TXT)", System.Text.RegularExpressions.RegexOptions.ExplicitCapture Or System.Text.RegularExpressions.RegexOptions.Compiled)
                         Dim objMatchGroups As System.Text.RegularExpressions.GroupCollection = Nothing
-                        Dim iBegin As Integer, blnEND As Boolean = False, iDRIVE As Integer
+                        Dim iDRIVE As Integer
 
                         ' Closing first makes Open always run, so the port starts fresh before the
                         ' file-list command "F".
@@ -92,7 +92,7 @@ Partial Public Class session_AllFlex_Logger : Implements ISession
 
                         count = 0
                         sTemp = ""
-                        Do While Not blnEND And .Read(int8) <> -1
+                        Do While .Read(int8) <> -1
                             ' Bytes 0 to 13 other than LF and CR are dropped. A CRLF pair ends the
                             ' line twice; the empty second line fails the regex and is skipped.
                             If int8 > 13 Then
@@ -104,7 +104,7 @@ Partial Public Class session_AllFlex_Logger : Implements ISession
                                         'need to check for specific drive letter else add in size of new array
                                         objMatchGroups = objRegExp.Match(sTemp).Groups
                                         iDRIVE = objRegExp.GroupNumberFromName("DRIVE")
-                                        If objMatchGroups(iDRIVE).Captures(0).Value.ToString().ToUpper() = msDrive.ToUpper Then
+                                        If objMatchGroups(iDRIVE).Captures(0).Value.ToUpper() = msDrive.ToUpper Then
                                             count += 1
                                             ' Both arrays grow by one per matching file. mSessions
                                             ' keeps the raw id for lookup in getSessionRecords,
@@ -135,7 +135,7 @@ Partial Public Class session_AllFlex_Logger : Implements ISession
                             ' need to check for specific drive letter else add in size of new array
                             objMatchGroups = objRegExp.Match(sTemp).Groups
                             iDRIVE = objRegExp.GroupNumberFromName("DRIVE")
-                            If objMatchGroups(iDRIVE).Captures(0).Value.ToString().ToUpper() = msDrive.ToUpper Then
+                            If objMatchGroups(iDRIVE).Captures(0).Value.ToUpper() = msDrive.ToUpper Then
                                 count += 1
                                 ReDim Preserve lstSessions(count - 1)
                                 With lstSessions(count - 1)
@@ -195,8 +195,6 @@ Partial Public Class session_AllFlex_Logger : Implements ISession
         Dim dtRecord As dsSession.SessionRecordDataTable
         Dim mSessionDate As DateTime
         Dim iSessionIndex As Integer = -1, sSessionName As String = ""
-
-        Dim iReadCount As Integer = 0
 
         Dim iDup As Integer = 0, iNew As Integer = 0
         Dim intI As Integer
@@ -282,15 +280,13 @@ Partial Public Class session_AllFlex_Logger : Implements ISession
                             ' A final line with no terminator is already whole in sTXT.
                             sTXT = sTXT.Trim()
                             If sTXT.Length > 0 Then
-                                If sTXT.Length > 0 Then
-                                    If objRegExp.IsMatch(sTXT) Then
-                                        ' good record
-                                        .driver.state = IDevice.eState.reading_succeeded
-                                        mList.Add(sTXT)
-                                        Me.Message.StatusMessage("* " & (mList.Count - 1).ToString() & ") " & sTXT)
-                                    Else
-                                        Me.Message.StatusMessage("* skip: " & sTXT)
-                                    End If
+                                If objRegExp.IsMatch(sTXT) Then
+                                    ' good record
+                                    .driver.state = IDevice.eState.reading_succeeded
+                                    mList.Add(sTXT)
+                                    Me.Message.StatusMessage("* " & (mList.Count - 1).ToString() & ") " & sTXT)
+                                Else
+                                    Me.Message.StatusMessage("* skip: " & sTXT)
                                 End If
                                 sTXT = ""
                             End If
