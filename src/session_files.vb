@@ -50,7 +50,7 @@ Imports dalritix.IO.Serial.Devices.Interfaces
         End If
     End Function
 
-    Public Function listSessions(ByRef count As Integer) As Devices.Interfaces.struct_SessionObj() Implements ISession.listSessions
+    Public Function listSessions(ByRef count As Integer) As struct_SessionObj() Implements ISession.listSessions
         Dim sessions(0) As struct_SessionObj
         Dim fn As String
         Dim ft As eFileType = eFileType.unknown
@@ -243,36 +243,33 @@ Imports dalritix.IO.Serial.Devices.Interfaces
 
             n = 0
             Message.StatusMessage("Importing " & pFilename & "...")
-            With m_rgx_NLISImport
-                Do Until sr.EndOfStream
-                    j = sr.ReadLine()
-                    n += 1
-                    If n = 1 Then
-                        Message.StatusMessage(j.Trim) 'initial junky header row
-                    ElseIf n > 2 Then
-                        ' Any row that fails is skipped silently: too few fields, a count that
-                        ' isn't numeric, or a bad date. The import goes on with the next line.
-                        Try
-                            flds = j.Split(",")
+            Do Until sr.EndOfStream
+                j = sr.ReadLine()
+                n += 1
+                If n = 1 Then
+                    Message.StatusMessage(j.Trim) 'initial junky header row
+                ElseIf n > 2 Then
+                    ' Any row that fails is skipped silently: too few fields, a count that
+                    ' isn't numeric, or a bad date. The import goes on with the next line.
+                    Try
+                        flds = j.Split(",")
 
-                            cnt = CInt(flds(0))
-                            eid = flds(1)
-                            d = flds(2)
-                            dt = CDate(d)
-                            pic = flds(3)
-                            prem = flds(4)
-                            extra1 = flds(5)
-                            extra2 = flds(6)
+                        cnt = CInt(flds(0))
+                        eid = flds(1)
+                        d = flds(2)
+                        dt = CDate(d)
+                        pic = flds(3)
+                        prem = flds(4)
+                        extra1 = flds(5)
+                        extra2 = flds(6)
 
-                            If Not IsNothing(dst.SessionRecord.AddSessionRecordRow(fi.Name, eid, cnt, NULL.Weight, dt.Date, pic, prem, extra1, extra2, "")) Then recs += 1
-                            Message.StatusMessage("Import progress: " & (n / rowcounter).ToString("P"))
-                        Catch ex As Exception
-                            Continue Do
-                        End Try
-                    End If
-                Loop
-
-            End With
+                        If Not IsNothing(dst.SessionRecord.AddSessionRecordRow(fi.Name, eid, cnt, NULL.Weight, dt.Date, pic, prem, extra1, extra2, "")) Then recs += 1
+                        Message.StatusMessage("Import progress: " & (n / rowcounter).ToString("P"))
+                    Catch ex As Exception
+                        Continue Do
+                    End Try
+                End If
+            Loop
 
         Catch ex As Exception
             MsgBox(Me.GetType().Name & ".ReadNLISImportFile() error: " & ex.Message)
@@ -372,7 +369,7 @@ Imports dalritix.IO.Serial.Devices.Interfaces
         Dim SampleCount As Integer = 0
         Dim DupCount As Integer = 0
         Dim dt As Date
-        Dim srt1 As dsSession.SessionRecordDataTable = dst.SessionRecord
+        Dim dtRecord As dsSession.SessionRecordDataTable = dst.SessionRecord
 
         Dim rgx As Regex = Me.m_rgx_SDCard
         Select Case ftyp
@@ -422,7 +419,7 @@ Imports dalritix.IO.Serial.Devices.Interfaces
                         Dim drw As dsSession.SessionRecordRow
                         ' The sequence number is SampleCount + 1. Because duplicates don't
                         ' advance it, numbers stay consecutive among added rows.
-                        drw = srt1.AddSessionRecordRow(fi.Name, PID, SampleCount + 1, SampleWeight, dt, "", "", "", "", "")
+                        drw = dtRecord.AddSessionRecordRow(fi.Name, PID, SampleCount + 1, SampleWeight, dt, "", "", "", "", "")
                         ' A Nothing result is counted as a duplicate, not as an added sample.
                         If drw Is Nothing Then
                             DupCount += 1
